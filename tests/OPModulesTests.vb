@@ -18,6 +18,8 @@ Public Class OPModulesTests
         For Each RunTimeClass In {"TestClassName", "DKM_GST", "LTG_STROM"}
             Assert.Equal(My.Computer.Name.StartsWith("TORTERIO_"), Keys.Contains("TORTERIO_ObjectProperties...." & RunTimeClass))
         Next
+        Assert.Same(GetType(TORTERIO.RegUpdate.CodeInfo).Assembly, Reflection.Assembly.Load("TORTERIO_RegUpdate, Version=1.0.0.0"))
+        Assert.Same(GetType(OPModules).Assembly, Reflection.Assembly.Load("TORTERIOAcadConn"))
     End Sub
 
     <Fact> Public Sub FillsComboBoxAndRemembersChoice()
@@ -36,10 +38,12 @@ Public Class OPModulesTests
         Assert.Equal("TestModule", CB.Text)
 
         Dim Settings = CType(GetType(OPModules).Assembly.GetType("TORTERIO.My.MySettings").GetProperty("Default").GetValue(Nothing), ApplicationSettingsBase)
-        OPModules.QPTypeLastSelectedIndex = 2
-        Settings("OPTypeIndex") = 5
-        Settings.Reload()
-        Assert.Equal(2, OPModules.QPTypeLastSelectedIndex)
+        For Each Saved In {3, 2}
+            OPModules.QPTypeLastSelectedIndex = Saved
+            Settings("OPTypeIndex") = 5
+            Settings.Reload()
+            Assert.Equal(Saved, OPModules.QPTypeLastSelectedIndex)
+        Next
     End Sub
 
     <Fact> Public Sub FindsModuleAndItsXDataNames()

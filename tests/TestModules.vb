@@ -20,7 +20,6 @@ Public Class TestModule
 
     <Browsable(True)> Public Property Width As Double
     <Browsable(True), Category("OpInternal")> Public Property Internal As String
-    Public Property NotMarked As String
 End Class
 
 ''' <summary>
