@@ -92,7 +92,6 @@ Namespace Autodesk.AutoCAD.Geometry
 			For i As Integer = 0 To 2 : r(i) = E(i, 0) * x + E(i, 1) * y + E(i, 2) * z + E(i, 3) : Next
 			Return r
 		End Function
-		Public Shared ReadOnly Property Identity As Matrix3d
 		Public Shared Operator *(a As Matrix3d, b As Matrix3d) As Matrix3d
 			Dim r(15) As Double
 			For i As Integer = 0 To 3
