@@ -31,7 +31,7 @@ Public Class TORTERIORuntimeClass
     End Sub
 
     Public Sub addPropertyDbl(ByVal PropName As String, ByVal PropDisplayName As String, ByVal PropDefaultValue As Double, ByVal PropDescription As String, Optional ByVal PropSortOrder As Integer = 0, _
-                               Optional ByVal ValMin As Integer = Integer.MinValue, Optional ByVal ValMax As Integer = Integer.MaxValue)
+                               Optional ByVal ValMin As Double = Integer.MinValue, Optional ByVal ValMax As Double = Integer.MaxValue)
         Dim Prop As New TORTERIORuntimeClassPropItem(PropName, Type.GetType("System.Double"), PropDisplayName, PropDefaultValue, PropDescription, PropSortOrder, -1, ValMin, ValMax)
         addProperty(Prop)
     End Sub
@@ -67,7 +67,7 @@ Public Class TORTERIORuntimeClass
 
         If pParams Is Nothing Then
             pParams = New System.CodeDom.Compiler.CompilerParameters()
-            pParams.CompilerOptions = "/libpath C:\WINDOWS\Microsoft.NET\Framework64\v" & RTDN
+            pParams.CompilerOptions = "/libpath:C:\WINDOWS\Microsoft.NET\Framework64\v" & RTDN
             ' Needed for the UITypeEditor type named in each generated Editor attribute.
             pParams.ReferencedAssemblies.Add("System.Drawing.dll")
             Dim ExeFileName As String = System.Reflection.Assembly.GetExecutingAssembly.Location
@@ -76,7 +76,7 @@ Public Class TORTERIORuntimeClass
             pParams.ReferencedAssemblies.Add(ExeFileName)
             pParams.WarningLevel = 3
             pParams.TreatWarningsAsErrors = False
-            pParams.CompilerOptions = "/optimize"
+            pParams.CompilerOptions &= " /optimize"
             pParams.TempFiles = New System.CodeDom.Compiler.TempFileCollection
             ' Each successful call loads one more assembly into the current AppDomain, and .NET
             ' Framework cannot unload it on its own.
@@ -293,22 +293,22 @@ Public Class TORTERIORuntimeClass
             ' With no default value, no DefaultValue attribute is written.
             If Not Me.DefaultValue Is Nothing Then
                 If pType.Equals(GetType(String)) Then
-                    ' The text is placed between quotes as it is, so a default string, display
-                    ' name or description that contains a double quote will not compile.
-                    PCL &= " DefaultValue(""" & pDefaultValue.ToString & """), _                                                  " & vbCrLf
+                    ' Double quotes in a default string, display name or description are doubled,
+                    ' as a Visual Basic string literal needs.
+                    PCL &= " DefaultValue(""" & Replace(pDefaultValue.ToString, """", """""") & """), _                                                  " & vbCrLf
                 Else
-                    ' ToString text becomes a source literal here. Boolean gives True or False,
-                    ' which are valid Visual Basic.
-                    PCL &= " DefaultValue(" & pDefaultValue.ToString & "), _                                                      " & vbCrLf
+                    ' The invariant-culture text becomes a source literal here, so a Double keeps
+                    ' its decimal point. Boolean gives True or False, which are valid Visual Basic.
+                    PCL &= " DefaultValue(" & Convert.ToString(pDefaultValue, System.Globalization.CultureInfo.InvariantCulture) & "), _                                                      " & vbCrLf
                 End If
             End If
             ' With no display name and a sort order of 0, no display-name attribute is written and
             ' the grid shows the property name.
             If Not pDisplayName Is Nothing AndAlso pDisplayName.Trim.Length > 0 Then
                 If pSortOrder > 0 Then
-                    PCL &= " TORTERIO.TORTERIOPropGridTools.TORTERIOSortedDisplayName(""" & pDisplayName & """, " & pSortOrder.ToString & ", " & NumberOfPoperties.ToString & "), _ " & vbCrLf
+                    PCL &= " TORTERIO.TORTERIOPropGridTools.TORTERIOSortedDisplayName(""" & Replace(pDisplayName, """", """""") & """, " & pSortOrder.ToString & ", " & NumberOfPoperties.ToString & "), _ " & vbCrLf
                 Else
-                    PCL &= " DisplayName(""" & pDisplayName & """), _                                                             " & vbCrLf
+                    PCL &= " DisplayName(""" & Replace(pDisplayName, """", """""") & """), _                                                             " & vbCrLf
                 End If
             Else
                 If pSortOrder > 0 Then
@@ -321,7 +321,7 @@ Public Class TORTERIORuntimeClass
             If Not desc.EndsWith(Me.Name & ")") Then
                 desc &= " (" & pName & ")"
             End If
-            PCL &= "       Description(""" & desc & """), _                                                             " & vbCrLf
+            PCL &= "       Description(""" & Replace(desc, """", """""") & """), _                                                             " & vbCrLf
             ' Every generated property goes into the same category.
             PCL &= "       TORTERIO.TORTERIOPropGridTools.TORTERIOSortedCategory(""OPFlex - Details"", 1, 2), _                                " & vbCrLf
             PCL &= "       Editor(GetType(TORTERIO.TORTERIOPropGridTools.TORTERIOEditorMOBJ), GetType(System.Drawing.Design.UITypeEditor)), _  " & vbCrLf

@@ -5,26 +5,33 @@ Public Class RuntimeClassTests
 
     <Fact> Public Sub BuildsModuleClassWithOnePropertyPerDefinition()
         Dim RC As New TORTERIORuntimeClass("Pipe")
-        RC.addPropertyStr("Material", "Material", "PE", "Pipe material", 1, 10)
+        RC.addPropertyStr("Material", "Material", "PE ""100""", "Pipe ""material""", 1, 10)
         RC.addPropertyInt("Diameter", "", 100, "Nominal width", 2)
-        RC.addPropertyDbl("Depth", "Depth", 1.5, "Depth below ground")
+        RC.addPropertyDbl("Depth", "Depth ""t""", 1.5, "Depth below ground")
         RC.addPropertyBool("Used", "In use", True, "Still in use", 4)
-        Dim T As Type = RC.getAsm.GetExportedTypes.Single
+        Dim Culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Dim T As Type
+        Try
+            T = RC.getAsm.GetExportedTypes.Single
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = Culture
+        End Try
         Assert.Equal(GetType(ObjectPropertiesBase), T.BaseType)
         Dim Props = TypeDescriptor.GetProperties(Activator.CreateInstance(T))
 
         Dim Material = Props("Material")
         Assert.Equal(GetType(String), Material.PropertyType)
-        Assert.Equal("PE", CType(Material.Attributes(GetType(DefaultValueAttribute)), DefaultValueAttribute).Value)
+        Assert.Equal("PE ""100""", CType(Material.Attributes(GetType(DefaultValueAttribute)), DefaultValueAttribute).Value)
         Assert.Equal(New String(ControlChars.Tab, 3) & "Material", Material.DisplayName)
-        Assert.Equal("Pipe material (Material)", Material.Description)
+        Assert.Equal("Pipe ""material"" (Material)", Material.Description)
         Assert.Equal(vbTab & "OPFlex - Details", Material.Category)
         Assert.Equal(GetType(TORTERIOEditorMOBJ).AssemblyQualifiedName, CType(Material.Attributes(GetType(EditorAttribute)), EditorAttribute).EditorTypeName)
         Assert.IsType(Of TORTERIOTypeConverterMOBJ)(Material.Converter)
 
         Assert.Equal(New String(ControlChars.Tab, 2) & "Diameter", Props("Diameter").DisplayName)
         Assert.IsType(Of TORTERIOTypeConverterMINT32)(Props("Diameter").Converter)
-        Assert.Equal("Depth", Props("Depth").DisplayName)
+        Assert.Equal("Depth ""t""", Props("Depth").DisplayName)
         Assert.Equal(1.5, CType(Props("Depth").Attributes(GetType(DefaultValueAttribute)), DefaultValueAttribute).Value)
         Assert.IsType(Of TORTERIOTypeConverterMDOUBLE)(Props("Depth").Converter)
         Assert.Equal("In use", Props("Used").DisplayName)
