@@ -161,12 +161,13 @@ Public Class OPModules
 		Next
 
         ' The stored index is only a fallback when no item matches the previous text. An
-        ' out-of-range index falls back to 0, and a negative index leaves nothing selected.
+        ' out-of-range index falls back to 0, and a negative index or an empty list leaves nothing
+        ' selected.
         Dim newIndex As Integer = My.Settings.OPTypeIndex
         If ComboBox.SelectedIndex < 0 Then
             If ComboBox.Items.Count > newIndex Then
                 ComboBox.SelectedIndex = newIndex
-            Else
+            ElseIf ComboBox.Items.Count > 0 Then
                 ComboBox.SelectedIndex = 0
             End If
         End If

@@ -37,6 +37,16 @@ Public Class OPModulesTests
         OPModules.fillComboBox(CB)
         Assert.Equal("TestModule", CB.Text)
 
+        Dim Modules = GetType(OPModules).GetField("pOPModules", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        Dim Loaded = Modules.GetValue(Nothing)
+        Modules.SetValue(Nothing, Nothing)
+        Try
+            OPModules.fillComboBox(CB)
+            Assert.Equal(-1, CB.SelectedIndex)
+        Finally
+            Modules.SetValue(Nothing, Loaded)
+        End Try
+
         Dim Settings = CType(GetType(OPModules).Assembly.GetType("TORTERIO.My.MySettings").GetProperty("Default").GetValue(Nothing), ApplicationSettingsBase)
         For Each Saved In {3, 2}
             OPModules.QPTypeLastSelectedIndex = Saved
