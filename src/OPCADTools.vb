@@ -215,11 +215,12 @@ Public Class OPCADTools
         If BlockDef Is Nothing AndAlso LabelBlockName.Trim.Length > 0 Then
             Dim SearchPaths As String() = New String() {My.Computer.FileSystem.CombinePath(My.Application.Info.DirectoryPath, ".."), _
                                                         My.Computer.FileSystem.CombinePath(My.Computer.FileSystem.CombinePath(My.Application.Info.DirectoryPath, ".."), "Symbols")}
-            ' Resolves the name as configured, searching the folder above the application and its
-            ' Symbols subfolder. The result replaces the label name only when it is non-empty.
+            ' Resolves the label name, configured or generated, searching the folder above the
+            ' application and its Symbols subfolder. The result replaces the label name only when it
+            ' is non-empty.
             Dim blockname As String = TORTERIOAcadConn.TORTERIOAcTools.BlockNameToFullName(TrAct, _
                                                                                  AcadDoc, _
-                                                                                 OPData.OPModule_LabelBlockName, _
+                                                                                 LabelBlockName, _
                                                                                  SearchPaths, _
                                                                                  True)
             If blockname.Trim.Length > 0 Then

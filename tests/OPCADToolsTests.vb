@@ -96,6 +96,7 @@ Public Class OPCADToolsTests
             Dim MS As BlockTableRecord = TrSrc.GetObject(BT(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
             MS.AppendEntity(New AttributeDefinition(Point3d.Origin, "", "NR", "Number", ObjectId.Null))
             Source.SaveAs(IO.Path.Combine(Symbols, "PIPELABEL.dwg"), DwgVersion.Current)
+            Source.SaveAs(IO.Path.Combine(Symbols, "ISHOP_Test module.dwg"), DwgVersion.Current)
         End Using
         Dim Data = Item.getNewInstance
         Data.ObjectID = AddLine(10, 0)
@@ -105,6 +106,10 @@ Public Class OPCADToolsTests
             Assert.Equal("PIPELABEL", Ref.Name)
             Assert.Equal(1, Ref.AttributeCollection.Count)
             Assert.Equal(Doc.Database.Clayer, Ref.LayerId)
+            Data.OPModule_LabelBlockName = ""
+            Ref = OPCADTools.insertLabelBlockBase(Doc, Tr, Data, New Point3d(4, 3, 0))
+            Assert.Equal("ISHOP_Test module", Ref.Name)
+            Assert.Equal({"NR"}, Ref.AttributeCollection.Cast(Of ObjectId).Select(Function(Id) CType(Tr.GetObject(Id, OpenMode.ForRead), AttributeReference).Tag))
         Finally
             IO.Directory.Delete(Symbols, True)
         End Try
