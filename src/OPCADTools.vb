@@ -1,9 +1,7 @@
-Imports System
 Imports System.ComponentModel
 
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
-Imports Autodesk.AutoCAD.Runtime
 Imports Autodesk.AutoCAD.EditorInput
 Imports Autodesk.AutoCAD.Geometry
 
@@ -195,7 +193,7 @@ Public Class OPCADTools
         Dim LabelBlockName As String = OPData.OPModule_LabelBlockName.Trim
         Dim BlockDef As BlockTableRecord = Nothing
         Dim BlockAutoCreation As Boolean = False
-        Dim BlockID As ObjectId
+        Dim BlockID As ObjectId = ObjectId.Null
 
         ' An empty name or the "<automatic>" marker switches to the generated name "ISHOP_" plus
         ' the module display name. Only in this case may a definition be built when insertion

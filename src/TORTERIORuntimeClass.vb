@@ -1,8 +1,5 @@
 Imports System.CodeDom.Compiler
-Imports System.Drawing.Design
-Imports System.Windows.Forms.Design
 Imports System.ComponentModel
-Imports System.Linq.Expressions
 
 ''' <summary>
 ''' Collects property definitions under a class name and compiles them into a new class, built from
