@@ -255,7 +255,7 @@ Public Class OPCADTools
 
             ' The fixed offset is stored in degrees and converted to radians here. For example, 90
             ' becomes π/2 ≈ 1.5708.
-            Dim BlockRot As Double = OPData.OPModule_LabelBlockRot90 / 180.0 * 3.141592653589793
+            Dim BlockRot As Double = OPData.OPModule_LabelBlockRot90 / 180.0 * Math.PI
             If Not CrvEnt Is Nothing AndAlso OPData.OPModule_LabelBlockRotationOption = ObjectPropertiesBase.BlockRotationOption.AngleRelativeToLineSegment Then
                 Dim Derivative As Vector3d = CrvEnt.GetFirstDerivative(BlockInsPoint)
                 ' The tangent is projected onto the default plane, so its angle is measured in the
@@ -264,16 +264,16 @@ Public Class OPCADTools
                 ' Brings the sum into [0, 2π] before the upside-down check, which assumes that
                 ' range.
                 While BlockRot < 0
-                    BlockRot += 2 * 3.141592653589793
+                    BlockRot += 2 * Math.PI
                 End While
-                While BlockRot > 2 * 3.141592653589793
-                    BlockRot -= 2 * 3.141592653589793
+                While BlockRot > 2 * Math.PI
+                    BlockRot -= 2 * Math.PI
                 End While
                 ' Angles in (90°, 270°] are turned a further 180° so the label never reads upside
                 ' down. A segment at 200° gives 380°, which draws like 20°; one at 60° stays 60°.
-                If BlockRot > 3.141592653589793 / 2.0 AndAlso _
-                   BlockRot <= 3 * 3.141592653589793 / 2.0 Then
-                    BlockRot += 3.141592653589793
+                If BlockRot > Math.PI / 2.0 AndAlso _
+                   BlockRot <= 3 * Math.PI / 2.0 Then
+                    BlockRot += Math.PI
                 End If
             End If
 
