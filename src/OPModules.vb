@@ -232,7 +232,7 @@ Public Class OPModules
 		Else
 			' These names are answered with assemblies this program already has loaded. Both CAD
 			' connection names map to the same assembly.
-			Select Case TORTERIO.TORTERIOTools.TORTERIOString.TORTERIO_StringPart(args.Name, 0, ",")
+			Select Case shortAsmName
 				Case "TORTERIOAcadConn", "TORTERIOBricsCADConn" : rv = GetType(TORTERIO.TORTERIOAcadConn.TORTERIOAcConn).Assembly
 				Case "TORTERIOMessaging" : rv = GetType(TORTERIOMessaging).Assembly
 				Case "TORTERIOString", "TORTERIOStringLib" : rv = GetType(TORTERIOString).Assembly
