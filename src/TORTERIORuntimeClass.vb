@@ -121,8 +121,6 @@ Public Class TORTERIORuntimeClass
         CL = Replace(CL, "TEMPLATE_MODULEID", "")
         CL = Replace(CL, "TEMPLATE_MODULEDESCRIPTION", pClassName)
         CL = Replace(CL, "TEMPLATE_MODULEGROUPNAME", pClassName)
-        CL = Replace(CL, "", "")
-        CL = Replace(CL, "", "")
 
         Dim PLST As String = ""
         For Each P As TORTERIORuntimeClassPropItem In pProperties.Values
