@@ -273,7 +273,7 @@ Public Class TORTERIORuntimeClass
             Return pName.ToUpper
         End Function
 
-        Public Function getPropCode(ByVal NumberOfPoperties As Integer) As String
+        Public Function getPropCode(ByVal NumberOfProperties As Integer) As String
             Dim PCL As String = ""
 
             PCL &= "                                                                                                            " & vbCrLf
@@ -301,13 +301,13 @@ Public Class TORTERIORuntimeClass
             ' the grid shows the property name.
             If Not pDisplayName Is Nothing AndAlso pDisplayName.Trim.Length > 0 Then
                 If pSortOrder > 0 Then
-                    PCL &= " TORTERIO.TORTERIOPropGridTools.TORTERIOSortedDisplayName(""" & Replace(pDisplayName, """", """""") & """, " & pSortOrder.ToString & ", " & NumberOfPoperties.ToString & "), _ " & vbCrLf
+                    PCL &= " TORTERIO.TORTERIOPropGridTools.TORTERIOSortedDisplayName(""" & Replace(pDisplayName, """", """""") & """, " & pSortOrder.ToString & ", " & NumberOfProperties.ToString & "), _ " & vbCrLf
                 Else
                     PCL &= " DisplayName(""" & Replace(pDisplayName, """", """""") & """), _                                                             " & vbCrLf
                 End If
             Else
                 If pSortOrder > 0 Then
-                    PCL &= "    TORTERIO.TORTERIOPropGridTools.TORTERIOSortedDisplayName(""" & pName & """, " & pSortOrder.ToString & ", " & NumberOfPoperties.ToString & "), _        " & vbCrLf
+                    PCL &= "    TORTERIO.TORTERIOPropGridTools.TORTERIOSortedDisplayName(""" & pName & """, " & pSortOrder.ToString & ", " & NumberOfProperties.ToString & "), _        " & vbCrLf
                 End If
             End If
             Dim desc As String = pDescription
