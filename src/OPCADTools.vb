@@ -33,8 +33,8 @@ Public Class OPCADTools
                                                        ByVal SelectMsgStr As String, _
                                                        ByVal ErrMsgType As TORTERIOTools.TORTERIOMessaging.MsgTypes) As ObjectIdCollection
         '-------------------------------------------------------------------------------------------------
-        'OPSelection_OPModule
-        '   select objects with EED for module (given by ModuleName)
+        'OPSelection_OPModule_Geom
+        '   select objects with EED for given module
         '-------------------------------------------------------------------------------------------------
         Return OPSelection_byEEDAppName(AcadDocED, ModuleItem.EEDAppNameFull, SelectManually, SelectMsgStr, ErrMsgType)
     End Function
@@ -49,8 +49,8 @@ Public Class OPCADTools
                                                        ByVal SelectMsgStr As String, _
                                                        ByVal ErrMsgType As TORTERIOTools.TORTERIOMessaging.MsgTypes) As ObjectIdCollection
         '-------------------------------------------------------------------------------------------------
-        'OPSelection_OPModule
-        '   select objects with EED for module (given by ModuleName)
+        'OPSelection_OPModule_Label
+        '   select label objects with EED for given module
         '-------------------------------------------------------------------------------------------------
         Return OPSelection_byEEDAppName(AcadDocED, ModuleItem.EEDAppNameFull_LabelObj, SelectManually, SelectMsgStr, ErrMsgType)
     End Function
@@ -82,8 +82,8 @@ Public Class OPCADTools
                                                            ByVal SelectMsgStr As String, _
                                                            ByVal ErrMsgType As TORTERIOTools.TORTERIOMessaging.MsgTypes) As ObjectIdCollection
         '-------------------------------------------------------------------------------------------------
-        'OPSelection_OPModule
-        '   select objects with EED for module (given by ModuleName)
+        'OPSelection_byEEDAppName
+        '   select objects with EED for given application name
         '-------------------------------------------------------------------------------------------------
         Dim ObjColl As ObjectIdCollection = Nothing
 
@@ -117,8 +117,8 @@ Public Class OPCADTools
                                                            ByVal RejectMessage As String, _
                                                            ByVal ErrMsgType As TORTERIOTools.TORTERIOMessaging.MsgTypes) As PromptEntityResult
         '-------------------------------------------------------------------------------------------------
-        'OPSelectSingle_OPModule
-        '   select single object with EED for given module
+        'OPSelectSingle_byEEDAppName
+        '   select single object with EED for given application name
         '-------------------------------------------------------------------------------------------------
         Dim pEntResult As PromptEntityResult = Nothing
         Dim TrAct As Transaction = Nothing
