@@ -416,7 +416,7 @@ Public Class OPCADTools
             Dim CurrDb As Database = SourceEnt.Database
 
             ' '' Open the source object and check if it has an extension dictionary.
-            If SourceEnt.ExtensionDictionary.IsValid = True Then
+            If SourceEnt.ExtensionDictionary.IsValid Then
                 Dim DictSource As DBDictionary = TrAct.GetObject(SourceEnt.ExtensionDictionary, OpenMode.ForRead)
                 Dim AllIds As ObjectIdCollection = New ObjectIdCollection
 
@@ -427,13 +427,11 @@ Public Class OPCADTools
 
                 ' The destination must be open for write before an extension dictionary can be
                 ' created on it.
-                If DestEnt.IsWriteEnabled = True Then
-                Else
+                If Not DestEnt.IsWriteEnabled Then
                     DestEnt.UpgradeOpen()
                 End If
 
-                If DestEnt.ExtensionDictionary.IsValid = True Then
-                Else
+                If Not DestEnt.ExtensionDictionary.IsValid Then
                     DestEnt.CreateExtensionDictionary()
                 End If
 
