@@ -3,7 +3,6 @@
 ' Editor.Picks (what the user picks next). The command line is standard output; there is no screen.
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
-Imports Autodesk.AutoCAD.Geometry
 
 Namespace Autodesk.AutoCAD.ApplicationServices
 
@@ -33,8 +32,6 @@ Namespace Autodesk.AutoCAD.EditorInput
 		Cancel
 		[Error]
 		Other
-		Keyword
-		Modeless
 	End Enum
 
 	Public Class PromptEntityOptions
@@ -55,11 +52,9 @@ Namespace Autodesk.AutoCAD.EditorInput
 		End Sub
 	End Class
 
-	' No point is picked in the stand-in: PickedPoint stays the origin.
 	Public NotInheritable Class PromptEntityResult
 		Inherits PromptResult
 		Public ReadOnly Property ObjectId As ObjectId
-		Public ReadOnly Property PickedPoint As Point3d
 		Friend Sub New(status As PromptStatus, id As ObjectId)
 			MyBase.New(status)
 			_ObjectId = id
@@ -93,11 +88,6 @@ Namespace Autodesk.AutoCAD.EditorInput
 		Public Function GetObjectIds() As ObjectId()
 			Return CType(Ids.Clone(), ObjectId())
 		End Function
-		Public ReadOnly Property Count As Integer
-			Get
-				Return Ids.Length
-			End Get
-		End Property
 	End Class
 
 	Public Class Editor

@@ -10,7 +10,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 	Public Enum OpenMode
 		ForRead
 		ForWrite
-		ForNotify
 	End Enum
 
 	Public Enum DwgVersion
@@ -417,11 +416,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 	<Serializable()> Public Structure IdPair
 		Public ReadOnly Property Key As ObjectId
 		Public ReadOnly Property Value As ObjectId
-		Public ReadOnly Property IsCloned As Boolean
 		Public ReadOnly Property IsPrimary As Boolean
-		Public ReadOnly Property IsOwnerXlated As Boolean
-		Public Sub New(key As ObjectId, value As ObjectId, isCloned As Boolean, isPrimary As Boolean, isOwnerXlated As Boolean)
-			_Key = key : _Value = value : _IsCloned = isCloned : _IsPrimary = isPrimary : _IsOwnerXlated = isOwnerXlated
+		Public Sub New(key As ObjectId, value As ObjectId, isPrimary As Boolean)
+			_Key = key : _Value = value : _IsPrimary = isPrimary
 		End Sub
 	End Structure
 
@@ -489,7 +486,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 			For Each source As ObjectId In identifiers
 				Dim n As Integer = owner.Count
 				While owner.Contains("*A" & n) : n += 1 : End While
-				mapping.Pairs.Add(New IdPair(source, owner.Put("*A" & n, source.Obj.Copy()), True, True, True))
+				mapping.Pairs.Add(New IdPair(source, owner.Put("*A" & n, source.Obj.Copy()), True))
 			Next
 		End Sub
 
