@@ -37,6 +37,10 @@ Public Class OPCADToolsTests
         Return Ln.ObjectId
     End Function
 
+    Private Function AttributeTags(ByVal Ref As BlockReference) As IEnumerable(Of String)
+        Return Ref.AttributeCollection.Cast(Of ObjectId).Select(Function(Id) CType(Tr.GetObject(Id, OpenMode.ForRead), AttributeReference).Tag)
+    End Function
+
     <Fact> Public Sub SelectsTaggedObjectsByHandAndAllAtOnce()
         Dim Group = OPModules.OPModuleItem.EEDAppNameGroup
         Dim Geom = AddLine(1, 0, Group, Item.EEDAppNameFull)
@@ -80,7 +84,7 @@ Public Class OPCADToolsTests
 
         Dim Ref = OPCADTools.insertLabelBlockBase(Doc, Tr, Data, New Point3d(-5, 1, 0))
         Assert.Equal("ISHOP_Cable", Ref.Name)
-        Assert.Equal({"Owner", "Volts"}, Ref.AttributeCollection.Cast(Of ObjectId).Select(Function(Id) CType(Tr.GetObject(Id, OpenMode.ForRead), AttributeReference).Tag))
+        Assert.Equal({"Owner", "Volts"}, AttributeTags(Ref))
         Assert.Equal("Labels", CType(Tr.GetObject(Ref.LayerId, OpenMode.ForRead), LayerTableRecord).Name)
         Dim Line As Line = Tr.GetObject(Data.ObjectID, OpenMode.ForRead)
         Assert.Equal(0, Ref.Position.DistanceTo(Line.GetClosestPointTo(New Point3d(-5, 1, 0), False)), 9)
@@ -109,7 +113,7 @@ Public Class OPCADToolsTests
             Data.OPModule_LabelBlockName = ""
             Ref = OPCADTools.insertLabelBlockBase(Doc, Tr, Data, New Point3d(4, 3, 0))
             Assert.Equal("ISHOP_Test module", Ref.Name)
-            Assert.Equal({"NR"}, Ref.AttributeCollection.Cast(Of ObjectId).Select(Function(Id) CType(Tr.GetObject(Id, OpenMode.ForRead), AttributeReference).Tag))
+            Assert.Equal({"NR"}, AttributeTags(Ref))
         Finally
             IO.Directory.Delete(Symbols, True)
         End Try
